@@ -75,7 +75,7 @@ Public Class SubzonaClientes
             cmd.Parameters.AddWithValue("@DESSUBZONA", If(descripcion, ""))
             cmd.ExecuteNonQuery()
             cmd.Parameters.Clear()
-            auditoria.InsertarTabla("Tipo de Atributo 1", numcodigo, descripcion, 0, 1, 0, codUsuario, codEmpresa, cmd)
+            auditoria.InsertarTabla("SubZona Cliente", numcodigo, descripcion, 0, 1, 0, codUsuario, codEmpresa, cmd)
             myTrans.Commit()
             Modificar = True
         Catch ex As Exception
@@ -104,7 +104,7 @@ Public Class SubzonaClientes
             sql = "DELETE FROM SUBZONACLIENTE WHERE CODSUBZONA = " & codigo & " "
             cmd.CommandText = sql
             cmd.ExecuteNonQuery()
-            auditoria.InsertarTabla("Tipo de Atributo 1", numcodigo, descripcion, 0, 0, 1, codUsuario, codEmpresa, cmd)
+            auditoria.InsertarTabla("SubZona Cliente", numcodigo, descripcion, 0, 0, 1, codUsuario, codEmpresa, cmd)
             myTrans.Commit()
             Eliminar = True
         Catch ex As Exception
