@@ -1,5 +1,5 @@
 Public Class SubzonaClientesTests
-    ' Each test makes its calls one after another on one instance, as jobs.md asks.
+    ' Each test makes its calls one after another on one instance, as a calling program does.
     ReadOnly subzonas As New SentSubzonaClientes.SubzonaClientes
     ' Each test works on companies of its own, so the rows of other tests and runs don't count.
     ReadOnly empresa As Long = Now.Ticks Mod 1000000000000
