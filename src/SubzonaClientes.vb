@@ -28,7 +28,7 @@ Public Class SubzonaClientes
             ' The new key is the highest CODSUBZONA across all companies plus one; ISNULL makes an
             ' empty table start at 1. Example: MAX 41 gives 42.
             sql = "DECLARE @CODIGO AS NUMERIC(18) " & _
-                    "SET @CODIGO = (SELECT ISNULL(MAX(CODSUBZONA), 0) + 1 FROM SUBZONACLIENTE) " & _
+                    "SET @CODIGO = (SELECT ISNULL(MAX(CODSUBZONA), 0) + 1 FROM SUBZONACLIENTE WITH (UPDLOCK, HOLDLOCK)) " & _
                         "INSERT INTO SUBZONACLIENTE(CODSUBZONA, NUMSUBZONA, DESSUBZONA, " & _
                                         "CODUSUARIO, CODEMPRESA, FECGRA) VALUES(@CODIGO, @NUMSUBZONA, @DESSUBZONA, " & codUsuario & ", " & codEmpresa & ", GETDATE())"
             cmd.CommandText = sql

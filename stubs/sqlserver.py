@@ -51,7 +51,7 @@ class Client(socketserver.BaseRequestHandler):
             start, size = (i + 10, struct.unpack('<H', data[i + 8:i + 10])[0]) if text else (i + 3, data[i + 2])
             v, i = data[start:start + size], start + size
             params.setdefault(name, v.decode('utf-16-le') if text else int.from_bytes(v, 'little', signed=True))
-        sql = (params.pop('') if kind == 3 else data.decode('utf-16-le')).replace('ISNULL(', 'IFNULL(')
+        sql = (params.pop('') if kind == 3 else data.decode('utf-16-le')).replace('ISNULL(', 'IFNULL(').replace(' WITH (UPDLOCK, HOLDLOCK)', '')
         declare = re.match(r'DECLARE @(\w+) .*? SET @\1 = (\(.*\)) (INSERT .*)', sql, re.S)
         if declare:
             params[declare[1]] = self.db.execute('SELECT ' + declare[2]).fetchone()[0]
