@@ -121,14 +121,14 @@ Public Class SubzonaClientes
         End Try
 
     End Function
-    Public Function DsRecorrerCodigo(ByVal codigo As Long) As DataTable
+    Public Function DsRecorrerCodigo(ByVal codEmpresa As Long) As DataTable
         ' The same DataTable instance is returned on every call, so refilling it also empties
         ' tables handed out earlier.
         dtCodigo.Rows.Clear()
         ser.Abrir(sqlc)
         sql = ""
         sql = "SELECT CODSUBZONA FROM SUBZONACLIENTE WHERE " & _
-                        "CODEMPRESA = " & codigo & ""
+                        "CODEMPRESA = " & codEmpresa & ""
         Try
             cmd.Connection = sqlc
             cmd.CommandText = sql
